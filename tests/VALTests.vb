@@ -54,6 +54,8 @@ Public Class VALTests
     Public Sub Dispose() Implements IDisposable.Dispose
         mobjVAL.mcnnMate.Close()
         mcnn.Dispose()
+        Directory.Delete(mstrLocal, True)
+        Directory.Delete(mstrRemote, True)
     End Sub
 
     Private Function Exec(strSQL As String, ParamArray values() As Object) As Object

@@ -4,8 +4,6 @@
 ' OracleCommand supply the few Oracle behaviours that MariaDB lacks.
 
 Public Class OracleConnection
-    Implements IDisposable
-
     Friend ReadOnly Inner As New MySqlConnection
     Friend OpenReader As OracleDataReader
 
@@ -39,11 +37,6 @@ Public Class OracleConnection
     Public Sub Close()
         CloseReader()
         Inner.Close()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Close()
-        Inner.Dispose()
     End Sub
 End Class
 
