@@ -56,6 +56,7 @@ Public Class VALTests
         mcnn.Dispose()
         Directory.Delete(mstrLocal, True)
         Directory.Delete(mstrRemote, True)
+        File.Delete(mobjVAL.mstrLogFilNm)
     End Sub
 
     Private Function Exec(strSQL As String, ParamArray values() As Object) As Object
