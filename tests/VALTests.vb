@@ -108,9 +108,13 @@ Public Class VALTests
         Return CLng(dteDate.ToString("yyyyMMdd"))
     End Function
 
+    Private Shared Function FileNames(strDir As String) As String()
+        Return Directory.GetFiles(strDir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray()
+    End Function
+
+    ' The archived names without their timestamp prefix.
     Private Function BackUpFiles() As String()
-        Dim strDir As String = Path.Combine(mstrLocal, "BackUp", Now.ToString("yyyyMM"))
-        Return Directory.GetFiles(strDir).Select(Function(f) System.Text.RegularExpressions.Regex.Replace(Path.GetFileName(f), "^\d{14}_", "")).OrderBy(Function(f) f).ToArray()
+        Return FileNames(Path.Combine(mstrLocal, "BackUp", Now.ToString("yyyyMM"))).Select(Function(f) System.Text.RegularExpressions.Regex.Replace(f, "^\d{14}_", "")).OrderBy(Function(f) f).ToArray()
     End Function
 
     <Fact>
@@ -244,7 +248,7 @@ Public Class VALTests
 
         Assert.True(mobjVAL.fncVAL_Execute())
 
-        Assert.Equal({"kokyaku.txt", "uriagemeisai.txt"}, Directory.GetFiles(mstrRemote).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
+        Assert.Equal({"kokyaku.txt", "uriagemeisai.txt"}, FileNames(mstrRemote))
         Assert.Equal(1D, SendFlag(20261201, 10))
         Assert.Equal(0D, SendFlag(20261203, 10))
         Assert.Equal(20261202D, Exec("SELECT VALUE2 FROM SNAME WHERE MAIN = 998"))
@@ -288,7 +292,7 @@ Public Class VALTests
 
         Assert.True(mobjVAL.fncVAL_Execute())
 
-        Assert.Equal({"plu.txt", "tenpo.txt", "uriagemeisai.txt"}, Directory.GetFiles(mstrRemote).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
+        Assert.Equal({"plu.txt", "tenpo.txt", "uriagemeisai.txt"}, FileNames(mstrRemote))
         Assert.Equal({"4902"}, File.ReadAllLines(Path.Combine(mstrRemote, "plu.txt")).Select(Function(l) Fields(l, 2)))
         Assert.Equal({"2"}, File.ReadAllLines(Path.Combine(mstrRemote, "uriagemeisai.txt")).Select(Function(l) Fields(l, 6)).Distinct())
         Assert.Equal(0D, SendFlag(Ymd(dteBusiness.AddDays(-3)), 10))
@@ -308,7 +312,7 @@ Public Class VALTests
 
         Assert.True(mobjVAL.fncVAL_Execute())
 
-        Assert.Equal({"tenpo.txt", "uriagemeisai.txt"}, Directory.GetFiles(mstrLocal).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
+        Assert.Equal({"tenpo.txt", "uriagemeisai.txt"}, FileNames(mstrLocal))
         Assert.Empty(Directory.GetFiles(mstrRemote))
         Assert.Equal(0D, SendFlag(20261201, 10))
     End Sub
@@ -323,7 +327,7 @@ Public Class VALTests
 
         Assert.False(mobjVAL.fncVAL_Execute())
 
-        Assert.Equal({"tenpo.txt"}, Directory.GetFiles(mstrLocal).Select(Function(f) Path.GetFileName(f)))
+        Assert.Equal({"tenpo.txt"}, FileNames(mstrLocal))
         Assert.Contains(NewLogLines(), Function(l) l.Contains("ERR clsVAL") AndAlso l.Contains("A.NO_SUCH_COLUMN AS COL52"))
     End Sub
 
