@@ -9,8 +9,7 @@ Module Program
         objVAL.mstrProcMode = "1"
 
         ' The last run's dates: VALUE1 for masters and customers, VALUE2 for sales.
-        objVAL.fncSQL_DataTable_EXEC("SELECT NVL(VALUE1, 0) AS VALUE1, NVL(VALUE2, 0) AS VALUE2 FROM SNAME" &
-            " WHERE KAISYA = " & objVAL.mintKaisya & " AND MAIN = " & clsVAL.mclsVAL.SW_P_M998 & " AND SUB = " & clsVAL.mclsVAL.SW_P_S1)
+        objVAL.fncSQL_DataTable_EXEC("SELECT NVL(VALUE1, 0) AS VALUE1, NVL(VALUE2, 0) AS VALUE2 FROM SNAME WHERE KAISYA = 1 AND MAIN = 998 AND SUB = 1")
         If objVAL.mDBTable.Rows.Count > 0 Then
             objVAL.mintS_DateBfr = objVAL.mDBTable.Rows(0)("VALUE1")
             objVAL.mintS_DateBfr2 = objVAL.mDBTable.Rows(0)("VALUE2")
