@@ -132,6 +132,7 @@ Public Class mclsVAL
         ' True only when nothing set blnErr.
         Dim blnRet As Boolean = False
         Dim blnErr As Boolean = False
+        Dim blnUriageErr As Boolean = False    '売上データ 取得・ファイル作成失敗
 
         Dim bytReturn As Boolean = False
         Dim intDataCnt As Integer
@@ -515,11 +516,13 @@ Public Class mclsVAL
                             intDataCnt = intDataCnt + 1
                         Else
                             mobjcommDB.psbログ出力("clsVAL , 売上データ：ファイル作成 失敗")
+                            blnUriageErr = True
                         End If
                     End If
                 Else
                     mobjcommDB.psbログ出力("clsVAL , 売上データ：データ取得 失敗")
                     blnErr = True
+                    blnUriageErr = True
                 End If
             End If
 
@@ -546,8 +549,9 @@ Public Class mclsVAL
                         mobjcommDB.psbログ出力("clsVAL , ファイル送信：成功")
 
                         ' The range is rebuilt with exactly the rules used for the export above,
-                        ' so that the same store-days are marked as sent.
-                        If mintChk(10) = 1 Then
+                        ' so that the same store-days are marked as sent. Nothing is marked when
+                        ' the sales query or its file failed.
+                        If mintChk(10) = 1 And Not blnUriageErr Then
                             If (mstrProcMode = BATCH) Then
                                 ReDim mintTenpo(0)
                                 lngProcDateF = mintS_DateBfr2
@@ -561,8 +565,8 @@ Public Class mclsVAL
                             mobjcommDB.psbログ出力("clsVAL , 売上合計TR：送信フラグ 更新")
 
                             ' This runs only after a successful upload, so a failed upload leaves
-                            ' SENDFLAG at 0 for the next run. It runs whenever sales was selected,
-                            ' even when the sales query returned no rows and no file was made.
+                            ' SENDFLAG at 0 for the next run. It also runs when the sales query
+                            ' returned no rows and no file was made.
                             If Not fncsql_write_Exec(UpdateUrzt_ValSendFlag(String.Join(",", mintTenpo), lngProcDateF, lngProcDateT)) Then
                                 mobjcommDB.psbログ出力("clsVAL , 売上合計TR：送信フラグ 更新失敗")
                                 blnErr = True
@@ -1089,6 +1093,7 @@ Public Class mclsVAL
         strSQL += " FROM KMF" & vbCrLf
         strSQL += " WHERE ((LENGTH(TYMD)   > 1 AND LENGTH(TYMD) < 8)" & vbCrLf
         strSQL += " OR    (LENGTH(NYUKAI) > 1 AND LENGTH(NYUKAI) < 8)) " & vbCrLf
+        strSQL += " AND KAISYA = " & mintKaisya & vbCrLf
 
 
         If (mstrProcMode = BATCH) Then
@@ -1782,8 +1787,8 @@ Public Class mclsVAL
 
         Dim strSQL As String = Nothing
 
-        ' Every row of each store-day that has an unsent row in the range is set to 1, including
-        ' rows with DELDATE set.
+        ' Every row of each store-day of the company that has an unsent row in the range is set to
+        ' 1, including rows with DELDATE set.
         strSQL += " UPDATE URTZT A" & vbCrLf
         strSQL += "   SET  A.SENDFLAG = 1" & vbCrLf
 
@@ -1792,6 +1797,8 @@ Public Class mclsVAL
         strSQL += " FROM    URTZT B" & vbCrLf
         strSQL += " WHERE   A.S_DATE = B.S_DATE" & vbCrLf
         strSQL += " AND     A.TENPO = B.TENPO" & vbCrLf
+        strSQL += " AND     A.KAISYA = B.KAISYA" & vbCrLf
+        strSQL += " AND     B.KAISYA = " & mintKaisya & vbCrLf
         strSQL += " AND     B.SENDFLAG = 0" & vbCrLf
 
         ' Batch mode marks all stores; online mode limits the marking to the chosen stores.

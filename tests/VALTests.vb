@@ -255,6 +255,17 @@ Public Class VALTests
         Assert.Equal(20200101D, Exec("SELECT VALUE1 FROM SNAME WHERE MAIN = 998"))
         Assert.Empty(Directory.GetFiles(mstrLocal))
         Assert.Equal({"kokyaku.txt", "kokyakuerr.txt", "uriagemeisai.txt"}, BackUpFiles())
+
+        ' A failed sales query marks nothing, though another section's file is uploaded.
+        mobjVAL.mintChk(9) = 0
+        Check(0)
+        mobjVAL.mlngDate(4) = 20261203
+        mobjVAL.mlngDate(5) = 20261203
+        mobjVAL.mstrDataKbn = ""
+        Assert.False(mobjVAL.fncVAL_Execute())
+        Assert.Equal({"kokyaku.txt", "tenpo.txt", "uriagemeisai.txt"}, FileNames(mstrRemote))
+        Assert.Equal(0D, SendFlag(20261203, 10))
+        Assert.Equal(20261202D, Exec("SELECT VALUE2 FROM SNAME WHERE MAIN = 998"))
     End Sub
 
     <Fact>
@@ -285,6 +296,7 @@ Public Class VALTests
         Slip(Ymd(dteBusiness.AddDays(-3)), 10, 1, 1, 0)
         Slip(Ymd(dteBusiness), 10, 2, 1, 0)
         Slip(Ymd(dteBusiness.AddDays(1)), 10, 3, 1, 0)
+        Insert("URTZT", "KAISYA, S_DATE, TENPO, DKUBN, DELDATE, SENDFLAG", 2, Ymd(dteBusiness), 20, 0, 0, 0)     ' another company's
         ' The caller hands in the stored dates; the batch run moves them one day on.
         mobjVAL.mstrProcMode = "1"
         mobjVAL.mintS_DateBfr = Ymd(dteBusiness.AddDays(-3))
@@ -298,6 +310,7 @@ Public Class VALTests
         Assert.Equal(0D, SendFlag(Ymd(dteBusiness.AddDays(-3)), 10))
         Assert.Equal(1D, SendFlag(Ymd(dteBusiness), 10))
         Assert.Equal(0D, SendFlag(Ymd(dteBusiness.AddDays(1)), 10))
+        Assert.Equal(0D, SendFlag(Ymd(dteBusiness), 20))
         Assert.Equal(CDec(Ymd(dteBusiness)), Exec("SELECT VALUE1 FROM SNAME WHERE MAIN = 998"))
         Assert.Equal(CDec(Ymd(dteBusiness)), Exec("SELECT VALUE2 FROM SNAME WHERE MAIN = 998"))
     End Sub
