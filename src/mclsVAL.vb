@@ -134,7 +134,7 @@ Public Class mclsVAL
         Dim blnErr As Boolean = False
         Dim blnUriageErr As Boolean = False    '売上データ 取得・ファイル作成失敗
 
-        Dim bytReturn As Boolean = False
+        Dim blnReturn As Boolean = False
         Dim intDataCnt As Integer
         Dim lngProcDateF As Long    'FROM日付
         Dim lngProcDateT As Long    'TO日付
@@ -143,10 +143,10 @@ Public Class mclsVAL
         Dim dteSys_Date As Date
         Dim strBackUpFile As String
         Dim strBackUpDir As String
-        Dim strPath As String
+        Dim strDate As String
         Dim strFileArry As String()
 
-        Dim dharetsu As Date
+        Dim dteDate As Date
 
         '1.開始------------------------------------------------------
 
@@ -160,32 +160,32 @@ Public Class mclsVAL
             End If
 
             'データ事Vシフト用
-            strPath = mintS_DateBfr
+            strDate = mintS_DateBfr
             ' The stored date is moved one day on, so the next batch range starts the day after
             ' it. AddDays carries the change across month and year ends. Any value that is not
             ' eight digits or not a valid date leaves the field at 0, and the batch range then
             ' starts at 0 and takes everything up to the business date.
             mintS_DateBfr = Nothing
 
-            If strPath.Length = 8 Then
-                strPath = strPath.Substring(0, 4) & "/" & strPath.Substring(4, 2) & "/" & strPath.Substring(6, 2)
-                If IsDate(strPath) Then
-                    dharetsu = strPath
+            If strDate.Length = 8 Then
+                strDate = strDate.Substring(0, 4) & "/" & strDate.Substring(4, 2) & "/" & strDate.Substring(6, 2)
+                If IsDate(strDate) Then
+                    dteDate = strDate
                     ' The formatted yyyyMMdd string is stored in an Integer field through implicit
                     ' conversion.
-                    mintS_DateBfr = Format(dharetsu.AddDays(+1), "yyyyMMdd")
+                    mintS_DateBfr = Format(dteDate.AddDays(+1), "yyyyMMdd")
                 End If
             End If
 
-            strPath = mintS_DateBfr2
+            strDate = mintS_DateBfr2
             ' Same shift for the sales start date.
             mintS_DateBfr2 = Nothing
 
-            If strPath.Length = 8 Then
-                strPath = strPath.Substring(0, 4) & "/" & strPath.Substring(4, 2) & "/" & strPath.Substring(6, 2)
-                If IsDate(strPath) Then
-                    dharetsu = strPath
-                    mintS_DateBfr2 = Format(dharetsu.AddDays(+1), "yyyyMMdd")
+            If strDate.Length = 8 Then
+                strDate = strDate.Substring(0, 4) & "/" & strDate.Substring(4, 2) & "/" & strDate.Substring(6, 2)
+                If IsDate(strDate) Then
+                    dteDate = strDate
+                    mintS_DateBfr2 = Format(dteDate.AddDays(+1), "yyyyMMdd")
                 End If
             End If
 
@@ -658,14 +658,14 @@ Public Class mclsVAL
                 mobjcommDB.psbログ出力("clsVAL , 異常終了")
             Else
 
-                bytReturn = True
+                blnReturn = True
 
             End If
 
         Catch objException As Exception
             '例外が発生した時の処理
             mobjcommDB.psbログ出力("clsVAL , clsVAL_Upload,Execute Exception発生:" & objException.Message)
-            bytReturn = False
+            blnReturn = False
         End Try
 
         '使用資源解放
@@ -674,7 +674,7 @@ Public Class mclsVAL
             mDBTable.Reset()
         End If
 
-        Return bytReturn
+        Return blnReturn
 
     End Function
 
@@ -1831,7 +1831,7 @@ Public Class mclsVAL
         ' file of the same name. Characters that Shift-JIS cannot hold are replaced by the
         ' encoder's default fallback. Rows are separated by CRLF, and WriteLine adds one more
         ' after the last row.
-        Dim bytRet As Boolean
+        Dim blnRet As Boolean
 
         Try
             Dim fs As Stream
@@ -1882,16 +1882,16 @@ Public Class mclsVAL
 
             End Using
 
-            bytRet = True
+            blnRet = True
 
         Catch objException As Exception
             '例外が発生した時の処理
-            bytRet = False
+            blnRet = False
             ' Any exception returns False. Callers only log that; they do not set blnErr.
             mobjcommDB.psbログ出力("clsVAL , clsVAL_Upload,UploadFile Exception発生:" & objException.Message & ":log=" & filePath)
         End Try
 
-        Return bytRet
+        Return blnRet
 
     End Function
 
@@ -1912,29 +1912,29 @@ Public Class mclsVAL
 
             Dim intExitCode As Integer
 
-            Using obj As New System.Diagnostics.Process()
+            Using objProcess As New System.Diagnostics.Process()
 
                 'コマンドを指定する
-                obj.StartInfo.FileName = mstrWinSCP_Path 'WinSCP.comのパス
-                obj.StartInfo.WorkingDirectory = mstrWorkDir
+                objProcess.StartInfo.FileName = mstrWinSCP_Path 'WinSCP.comのパス
+                objProcess.StartInfo.WorkingDirectory = mstrWorkDir
                 'コマンドに渡す引数を指定する
-                obj.StartInfo.Arguments =
+                objProcess.StartInfo.Arguments =
                 "/console" & Space(1) &
                 "/script=" & mstrScr_Nm & Space(1) &
                 "/parameter " & mstrWinSCPAcct & Space(1) & mstrRemoteDir & Space(1) & mstrLocalDir & Space(1) & "*.txt" & Space(1) &
                 "/log=" & mstrLogFilNm
 
                 'コマンドプロンプトを表示しないようにする
-                obj.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                objProcess.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
                 '起動
-                obj.Start()
+                objProcess.Start()
                 '終了を待つ
-                obj.WaitForExit()
-                intExitCode = obj.ExitCode
+                objProcess.WaitForExit()
+                intExitCode = objProcess.ExitCode
 
                 'プロセスを閉じる
-                obj.Close()
-                obj.Dispose()
+                objProcess.Close()
+                objProcess.Dispose()
 
             End Using
 
