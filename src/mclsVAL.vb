@@ -140,7 +140,6 @@ Public Class mclsVAL
         Dim lngProcDateT As Long    'TO日付
         Dim lngSysDate As Long
         Dim strChkNm As String
-        Dim dteSys_Date As Date
         Dim strBackUpFile As String
         Dim strBackUpDir As String
         Dim strDate As String
@@ -192,8 +191,7 @@ Public Class mclsVAL
             'システム日付の取得
             'システム日付(A営業日切替1200)以外
             If CInt(Format(Now, "HHmm")) < 1200 Then
-                dteSys_Date = Now
-                lngSysDate = CInt(Format(dteSys_Date.AddDays(-1), "yyyyMMdd"))
+                lngSysDate = CInt(Format(Now.AddDays(-1), "yyyyMMdd"))
             Else
                 lngSysDate = CInt(Format(Now, "yyyyMMdd"))
             End If
@@ -1968,10 +1966,6 @@ Public Class mclsVAL
 
 
         ' Returns True for zero rows. The shared command and mDBTable are reused for every query.
-        Dim mdrdMate As OracleDataReader = Nothing
-        Dim arr1 As ArrayList = New ArrayList()
-        Dim i As Integer = 0
-
         Try
             '-----------------------------------------------------
             ' SQL文の設定
@@ -2013,8 +2007,6 @@ Public Class mclsVAL
         mtrnOracle = mcnnMate.BeginTransaction()
         ' BeginTransaction runs before the Try, so a closed connection throws to the caller
         ' instead of returning False.
-        Dim intRecordCount As Integer
-
         ' Each statement gets its own transaction and is committed at once. The send-flag update
         ' and the two SNAME updates therefore succeed or fail independently, and a later failure
         ' does not undo an earlier commit.
@@ -2035,7 +2027,7 @@ Public Class mclsVAL
             mcmdMate.Transaction = mtrnOracle
             ' The affected row count is not checked, so an UPDATE that matches no row still
             ' returns True.
-            intRecordCount = mcmdMate.ExecuteNonQuery()
+            mcmdMate.ExecuteNonQuery()
             mtrnOracle.Commit()
 
             Return True
