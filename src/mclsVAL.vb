@@ -565,7 +565,7 @@ Public Class mclsVAL
                             ' This runs only after a successful upload, so a failed upload leaves
                             ' SENDFLAG at 0 for the next run. It also runs when the sales query
                             ' returned no rows and no file was made.
-                            If Not fncsql_write_Exec(UpdateUrzt_ValSendFlag(String.Join(",", mintTenpo), lngProcDateF, lngProcDateT)) Then
+                            If Not fncsql_write_Exec(UpdateUrtz_ValSendFlag(String.Join(",", mintTenpo), lngProcDateF, lngProcDateT)) Then
                                 mobjcommDB.psbログ出力("clsVAL , 売上合計TR：送信フラグ 更新失敗")
                                 blnErr = True
                             End If
@@ -1448,7 +1448,7 @@ Public Class mclsVAL
         End If
 
         ' The unit of export is the company, store and day. A store-day with at least one unsent
-        ' row brings in all of its non-deleted slips, and UpdateUrzt_ValSendFlag marks the whole
+        ' row brings in all of its non-deleted slips, and UpdateUrtz_ValSendFlag marks the whole
         ' store-day the same way.
         strSQL += " 		                AND   B.SENDFLAG = 0			" & vbCrLf
         strSQL += " 		                AND   B.KAISYA = " & mintKaisya & vbCrLf
@@ -1781,7 +1781,7 @@ Public Class mclsVAL
     ''          :
 
     ''----------------------------------------------------------------
-    Private Function UpdateUrzt_ValSendFlag(tenpoCd As String, dateFrom As String, dateTo As String) As String
+    Private Function UpdateUrtz_ValSendFlag(tenpoCd As String, dateFrom As String, dateTo As String) As String
 
         Dim strSQL As String = Nothing
 
